@@ -53,8 +53,6 @@ End Class
 Public Class RadGrid
     Inherits Control
 
-    ' Each operator's RowFilter: {0} the column, {1} the value escaped for LIKE, {2} and {3} the
-    ' first and second value (Between takes two, separated by a space).
     ' Each operator's RowFilter: {0} the column as text, {1} the column, {2} the value escaped for
     ' LIKE, {3} and {4} the first and second value (Between takes two, separated by a space).
     Private Shared ReadOnly Operators As New Dictionary(Of String, String) From {
